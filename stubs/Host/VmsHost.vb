@@ -69,31 +69,33 @@ Public Class VmsHost
         Dim connection As System.Data.Odbc.OdbcConnection = Nothing
         Try
             For Each line As String In System.IO.File.ReadAllLines(scriptPath, Cp932)
-                Dim quoted As List(Of String) = Text.RegularExpressions.Regex.Matches(line, """([^""]*)""").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value).ToList()
-                Dim target As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(line, "^run_sql_on_db\(db_def, sqlStr(?:, \?(\w+))?\);$")
+                Dim quoted As List(Of String) = Regex.Matches(line, """([^""]*)""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+                Dim run As Match = Regex.Match(line, "^run_sql_on_db\(db_def, sqlStr(?:, \?(\w+))?\);$")
+                Dim assign As Match = Regex.Match(line, "^(\w+)\(""[^""]*""\) = \{""[^""]*""\};$")
+                Dim dump As Match = Regex.Match(line, "^dump_to_file\((\w+), ""[^""]*""\);$")
                 If line.StartsWith("db_def={") Then
                     settings = quoted.Skip(1).ToDictionary(Function(s) s.Substring(0, s.IndexOf("=")), Function(s) s.Substring(s.IndexOf("=") + 1))
                     connection = OpenDefinition(quoted(0), settings)
                 ElseIf line.StartsWith("sqlStr=""sql_file_path=") Then
                     sql = System.IO.File.ReadAllText(quoted(0).Substring("sql_file_path=".Length), Cp932)
-                ElseIf target.Success Then
+                ElseIf run.Success Then
                     Dim command As New System.Data.Odbc.OdbcCommand(sql, connection)
-                    If target.Groups(1).Success Then
+                    If run.Groups(1).Success Then
                         Dim table As New DataTable
                         table.Load(command.ExecuteReader())
-                        tables(target.Groups(1).Value) = table
+                        tables(run.Groups(1).Value) = table
                     Else
                         command.ExecuteNonQuery()
                     End If
-                ElseIf Text.RegularExpressions.Regex.IsMatch(line, "^\w+\(""[^""]*""\) = \{""[^""]*""\};$") Then
+                ElseIf assign.Success Then
                     Dim table As New DataTable
                     table.Columns.Add(quoted(0))
                     table.Rows.Add(quoted(1))
-                    tables(line.Substring(0, line.IndexOf("("))) = table
-                ElseIf line.StartsWith("dump_to_file(") Then
+                    tables(assign.Groups(1).Value) = table
+                ElseIf dump.Success Then
                     Dim replaceChar As String = Nothing
                     settings.TryGetValue("ReplaceChar", replaceChar)
-                    WriteTable(tables(line.Substring("dump_to_file(".Length, line.IndexOf(",") - "dump_to_file(".Length)), quoted(0), replaceChar)
+                    WriteTable(tables(dump.Groups(1).Value), quoted(0), replaceChar)
                 ElseIf line <> "" Then
                     Throw New FormatException("unknown statement: " + line)
                 End If
