@@ -14,9 +14,10 @@ Public Module Program
             plugin.run()
             Console.WriteLine("runisOk: " + host.runisOk.ToString())
             For i As Integer = 0 To host.m_outputNames.Length - 1
-                Console.WriteLine("== " + host.getOutputVdtFile(i))
-                If System.IO.File.Exists(host.getOutputVdtFile(i)) Then
-                    Console.Write(System.IO.File.ReadAllText(host.getOutputVdtFile(i), System.Text.Encoding.GetEncoding(932)))
+                Dim path As String = host.getOutputVdtFile(i)
+                Console.WriteLine("== " + path)
+                If System.IO.File.Exists(path) Then
+                    Console.Write(System.IO.File.ReadAllText(path, System.Text.Encoding.GetEncoding(932)))
                 End If
             Next
         ElseIf rest(0).Equals("operation") Then

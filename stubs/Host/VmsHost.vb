@@ -114,20 +114,10 @@ Public Class VmsHost
     ' An "odbc" definition opens its DSN; an "access" one opens its Data Source file as a SQLite
     ' database, as the AccessInfo stand-in does.
     Private Function OpenDefinition(ByVal kind As String, ByVal settings As Dictionary(Of String, String)) As System.Data.Odbc.OdbcConnection
-        Dim builder As New System.Data.Odbc.OdbcConnectionStringBuilder()
         If kind = "odbc" Then
-            builder("DSN") = settings("DSN")
-            builder("UID") = settings("User ID")
-            builder("PWD") = settings("Password")
-        ElseIf System.IO.File.Exists(settings("Data Source")) Then
-            builder.Driver = "SQLite3"
-            builder("Database") = settings("Data Source")
-        Else
-            Throw New System.IO.FileNotFoundException("Database file not found.", settings("Data Source"))
+            Return OpenDsn(settings("DSN"), settings("User ID"), settings("Password"))
         End If
-        Dim connection As New System.Data.Odbc.OdbcConnection(builder.ConnectionString)
-        connection.Open()
-        Return connection
+        Return OpenSqliteFile(settings("Data Source"))
     End Function
 
     ' With a replacement character, commas inside cells become that character.

@@ -37,14 +37,7 @@ Namespace AccessInfo
         Private Function OpenFile(ByVal connectionStr As String) As System.Data.Odbc.OdbcConnection
             Dim settings As New System.Data.Common.DbConnectionStringBuilder()
             settings.ConnectionString = connectionStr
-            Dim path As String = settings("Data Source")
-            If Not System.IO.File.Exists(path) Then
-                Throw New System.IO.FileNotFoundException("Database file not found.", path)
-            End If
-            Dim builder As New System.Data.Odbc.OdbcConnectionStringBuilder()
-            builder.Driver = "SQLite3"
-            builder("Database") = path
-            Return Open(builder)
+            Return OpenSqliteFile(settings("Data Source"))
         End Function
     End Class
 End Namespace

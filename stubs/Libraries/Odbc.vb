@@ -1,4 +1,4 @@
-' Helpers shared by the stand-in libraries in this folder: they open ODBC connections through
+' Helpers shared by the stand-in libraries in this folder and the host stand-in: they open ODBC connections through
 ' System.Data.Odbc and quote identifiers.
 Friend Module Odbc
     Friend Function Open(ByVal builder As System.Data.Odbc.OdbcConnectionStringBuilder) As System.Data.Odbc.OdbcConnection
@@ -13,6 +13,18 @@ Friend Module Odbc
         builder("DSN") = dsnName
         builder("UID") = userName
         builder("PWD") = password
+        Return Open(builder)
+    End Function
+
+    ' Opens an existing file as a SQLite database through the SQLite3 driver, which would
+    ' otherwise create a missing one.
+    Friend Function OpenSqliteFile(ByVal path As String) As System.Data.Odbc.OdbcConnection
+        If Not System.IO.File.Exists(path) Then
+            Throw New System.IO.FileNotFoundException("Database file not found.", path)
+        End If
+        Dim builder As New System.Data.Odbc.OdbcConnectionStringBuilder()
+        builder.Driver = "SQLite3"
+        builder("Database") = path
         Return Open(builder)
     End Function
 
