@@ -43,8 +43,8 @@ Public Class ODBCSql
         ' Input 0 is the settings table from the upstream step. It is copied to a temporary CSV so
         ' it can be read as key,value text lines.
         Dim vdtPath As String = m_vmsObj.getInputVdtFile(0)
-        ' GetTempFileName creates an empty file. It is deleted further down only after the
-        ' settings have been read successfully.
+        ' GetTempFileName creates an empty file. It is closed and deleted once the settings have
+        ' been read, whether or not that succeeded.
         Dim csvPath As String = System.IO.Path.GetTempFileName()
         Dim sheetInitNames As String = ""
         ' The saved output names form one comma-separated string. If the key can't be read or
@@ -69,9 +69,10 @@ Public Class ODBCSql
             Return False
         End If
 
+        Dim sr As System.IO.StreamReader = Nothing
         Try
             ' Code page 932 (Shift_JIS) is used for every text file this class reads or writes.
-            Dim sr As New System.IO.StreamReader(csvPath, System.Text.Encoding.GetEncoding(932))
+            sr = New System.IO.StreamReader(csvPath, System.Text.Encoding.GetEncoding(932))
             Dim temp As String = sr.ReadLine()
             Dim temp2 As String = sr.ReadLine()
             ' The first line must be exactly this header. Any other input makes the method print a
@@ -121,6 +122,13 @@ Public Class ODBCSql
             End If
         Catch ex As Exception
             print(ex.Message)
+        Finally
+            If sr IsNot Nothing Then
+                sr.Close()
+            End If
+            If System.IO.File.Exists(csvPath) Then
+                System.IO.File.Delete(csvPath)
+            End If
         End Try
 
         ' Always built from the ODBC fields. getColNames uses it only when the type is ODBC.
@@ -298,7 +306,12 @@ Public Class ODBCSql
                 Try
                     m_colDict.Add(args(1).ToString, getColNames(args(1)))
                 Catch ex As Exception
-
+                    ' The Access path caches the list itself, so the second Add fails harmlessly.
+                    ' Any other failure leaves no list to return.
+                    If Not m_colDict.ContainsKey(args(1).ToString) Then
+                        print(ex.Message)
+                        Return ret
+                    End If
                 End Try
             End If
 
@@ -424,6 +437,7 @@ Public Class ODBCSql
         Dim tempSqlFileCnt As Integer = 0
         Dim tempFileByteCntIndexMax As Integer = -1
         Dim isCanRun As Boolean = False
+        Dim isScriptWritten As Boolean = False
         Try
             Dim sqlRunScript As New System.Text.StringBuilder
             Dim tempSqlFilePath As String = ""
@@ -532,10 +546,12 @@ Public Class ODBCSql
             Dim tempW As New System.IO.StreamWriter(tempPath, False, System.Text.Encoding.GetEncoding(932))
             tempW.Write(sqlRunScript.ToString)
             tempW.Close()
+            isScriptWritten = True
         Catch ex As Exception
             Me.print(ex.Message)
         End Try
-        If isCanRun Then
+        ' A script that failed to be written is not run, and only its error is reported.
+        If isCanRun And isScriptWritten Then
             Try
                 ' The host's run result becomes runisOk, which is also what this method returns.
                 Me.m_vmsObj.runisOk() = Me.m_vmsObj.runScript(tempPath)
@@ -543,7 +559,7 @@ Public Class ODBCSql
                 Me.m_vmsObj.runisOk() = False
                 Me.print(ex.Message)
             End Try
-        Else
+        ElseIf isScriptWritten Then
             Me.print("SQL の実行上限数を超えました。実行するSQLクエリーの数を減らしてください。")
             Me.print("実行しようとしたSQLクエリーの数: " + tempSqlFileCnt.ToString())
             Me.print("実行可能なSQLクエリーの数: " + tempFileByteCntIndexMax.ToString())

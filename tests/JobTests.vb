@@ -64,9 +64,12 @@ Public Class JobTests
     <InlineData("odbc", "hrb488Mps9A7uyJPQ6pF3A==", WrongPassword, "データベースへの接続に失敗しました。")>
     <InlineData("access", "sales.sqlite", "missing.sqlite", "データベースへの接続に失敗しました。")>
     Public Sub LoadObjectRefusesAWrongInput(ByVal folder As String, ByVal find As String, ByVal replacement As String, ByVal message As String)
+        Dim temporaryFiles As String() = IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp")
         Assert.False(Load(folder, Example(folder, "input0.vdt").Replace(find, replacement)))
         Assert.Contains(message, m_output.ToString())
         Assert.False(IO.File.Exists("tests/steps/access/missing.sqlite"))
+        ' The temporary copy of the settings table is removed whatever went wrong.
+        Assert.Equal(temporaryFiles, IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp"))
     End Sub
 
     <Fact>
