@@ -73,44 +73,44 @@ Public Class ODBCSql
         Try
             ' Code page 932 (Shift_JIS) is used for every text file this class reads or writes.
             sr = New System.IO.StreamReader(csvPath, System.Text.Encoding.GetEncoding(932))
-            Dim temp As String = sr.ReadLine()
-            Dim temp2 As String = sr.ReadLine()
+            Dim header As String = sr.ReadLine()
+            Dim line As String = sr.ReadLine()
             ' The first line must be exactly this header. Any other input makes the method print a
             ' message and return False, leaving the connection fields empty.
-            If temp.Equals("VAPDBImportKey,VAPDBImportValue") Then
-                While temp2 IsNot Nothing
+            If header.Equals("VAPDBImportKey,VAPDBImportValue") Then
+                While line IsNot Nothing
                     ' The ODBC branch below is chosen line by line from the current m_DBType. Rows
                     ' that come before the type row therefore go through the non-ODBC branch: a
                     ' data source row read first lands in m_FilePath.
-                    If temp2.StartsWith("DB種類,") Then
+                    If line.StartsWith("DB種類,") Then
                         ' Removes the key prefix, so "DB種類,ODBC" leaves "ODBC".
-                        m_DBType = temp2.Replace("DB種類,", "")
+                        m_DBType = line.Replace("DB種類,", "")
                     End If
                     If m_DBType.Equals("ODBC") Then
-                        If temp2.StartsWith("データソース,") Then
-                            m_DSNName = temp2.Replace("データソース,", "")
+                        If line.StartsWith("データソース,") Then
+                            m_DSNName = line.Replace("データソース,", "")
                         End If
-                        If temp2.StartsWith("ユーザ名,") Then
-                            m_UserName = temp2.Replace("ユーザ名,", "")
+                        If line.StartsWith("ユーザ名,") Then
+                            m_UserName = line.Replace("ユーザ名,", "")
                         End If
                         ' The stored password is encrypted, and m_Password ends up holding the
                         ' result of Decrypt.
-                        If temp2.StartsWith("暗号化パスワード,") Then
+                        If line.StartsWith("暗号化パスワード,") Then
                             Dim enc As New Encryption.Encryption
-                            m_Password = temp2.Replace("暗号化パスワード,", "")
-                            m_Password = enc.Decrypt(temp2.Replace("暗号化パスワード,", ""))
+                            m_Password = line.Replace("暗号化パスワード,", "")
+                            m_Password = enc.Decrypt(line.Replace("暗号化パスワード,", ""))
                         End If
-                        If temp2.StartsWith("ドライバ名,") Then
-                            m_DriverName = temp2.Replace("ドライバ名,", "")
+                        If line.StartsWith("ドライバ名,") Then
+                            m_DriverName = line.Replace("ドライバ名,", "")
                         End If
                     Else
                         ' For any type other than "ODBC", the data source value is taken as a
                         ' database file path for the Jet provider.
-                        If temp2.StartsWith("データソース,") Then
-                            m_FilePath = temp2.Replace("データソース,", "")
+                        If line.StartsWith("データソース,") Then
+                            m_FilePath = line.Replace("データソース,", "")
                         End If
                     End If
-                    temp2 = sr.ReadLine()
+                    line = sr.ReadLine()
                 End While
                 sr.Close()
                 If System.IO.File.Exists(csvPath) Then
@@ -273,11 +273,11 @@ Public Class ODBCSql
     'operation
     Public Function operation(ByRef args() As Object) As Object()
         print("[ODBCSetting.operation]")
-        Dim necree As Object
+        Dim arg As Object
         Dim str As String = ""
-        For Each necree In args
+        For Each arg In args
             ' Joins the string form of every argument for the message box.
-            str = str & necree.ToString
+            str = str & arg.ToString
         Next
         MsgBox(str, 0, "operation is called")
         ' An upper bound of 2 gives three slots. Only the label and the argument count are filled,
@@ -435,43 +435,43 @@ Public Class ODBCSql
         End If
         Dim sqlTempFiles(0) As String
         Dim tempSqlFileCnt As Integer = 0
-        Dim tempFileByteCntIndexMax As Integer = -1
+        Dim runnableSqlCount As Integer = -1
         Dim isCanRun As Boolean = False
         Dim isScriptWritten As Boolean = False
         Try
             Dim sqlRunScript As New System.Text.StringBuilder
-            Dim tempSqlFilePath As String = ""
-            Dim tempSqlStr As String = ""
+            Dim connectionStr As String = ""
+            Dim encodeHOption As String = ""
             ' Optional settings are appended inside the db_def braces. For example, colCd "UTF-8"
             ' adds , "EncodeH=UTF-8".
             If (Not colCd.Equals("指定しない")) And (Not colCd.Equals("")) Then
-                tempSqlStr = ", ""EncodeH=" + colCd + """"
+                encodeHOption = ", ""EncodeH=" + colCd + """"
             End If
-            Dim tempSqlStr2 As String = ""
+            Dim encodeDOption As String = ""
             If (Not varCd.Equals("指定しない")) And (Not varCd.Equals("")) Then
-                tempSqlStr2 = ", ""EncodeD=" + varCd + """"
+                encodeDOption = ", ""EncodeD=" + varCd + """"
             End If
-            Dim tempSqlStr1 As String = ""
+            Dim replaceCharOption As String = ""
             If (Not commaChar.Equals("")) Then
-                tempSqlStr1 = ", ""ReplaceChar=" + commaChar + """"
+                replaceCharOption = ", ""ReplaceChar=" + commaChar + """"
             End If
             If Me.m_DBType.Equals("ODBC") Then
                 ' The ODBC definition carries the DSN, user and password. The Access definition
                 ' carries the file path with an empty user and password.
-                tempSqlFilePath = "db_def={""odbc"",""DSN=" + m_DSNName + """,""User ID=" + m_UserName + """,""Password=" + m_Password + """" + tempSqlStr + tempSqlStr2 + tempSqlStr1 + "};"
+                connectionStr = "db_def={""odbc"",""DSN=" + m_DSNName + """,""User ID=" + m_UserName + """,""Password=" + m_Password + """" + encodeHOption + encodeDOption + replaceCharOption + "};"
             Else
-                tempSqlFilePath = "db_def={""access"",""Data Source=" + m_FilePath + """,""User ID="",""Password=""" + tempSqlStr + tempSqlStr2 + tempSqlStr1 + "};"
+                connectionStr = "db_def={""access"",""Data Source=" + m_FilePath + """,""User ID="",""Password=""" + encodeHOption + encodeDOption + replaceCharOption + "};"
             End If
-            sqlRunScript.AppendLine(tempSqlFilePath)
+            sqlRunScript.AppendLine(connectionStr)
 
             Dim tempSqlTextFilePaths(sqlArr.Length) As String
             Dim resCount As Integer = 0
             ReDim sqlTempFiles(sqlArr.Length)
             ' Zeroed so that slots for statements never reached read as length 0 in the limit
             ' check.
-            Dim fileCntByteCnt(sqlArr.Length) As Integer
+            Dim scriptLengths(sqlArr.Length) As Integer
             For i As Integer = 0 To sqlArr.Length - 1 Step 1
-                fileCntByteCnt(i) = 0
+                scriptLengths(i) = 0
             Next
             For i As Integer = 0 To sqlArr.Length - 1 Step 1
                 Dim tempSql As String = sqlArr(i).Trim
@@ -510,7 +510,7 @@ Public Class ODBCSql
                     End If
                     ' Records the script's length in characters after each non-blank statement, so
                     ' the limit check can find where the budget was passed.
-                    fileCntByteCnt(tempSqlFileCnt - 1) = sqlRunScript.Length
+                    scriptLengths(tempSqlFileCnt - 1) = sqlRunScript.Length
                 End If
             Next
             Dim dumpResults As New System.Text.StringBuilder
@@ -535,8 +535,8 @@ Public Class ODBCSql
                 ' equals the number of statements that fit: with a budget of 9800 and lengths
                 ' 4000, 8000 and 12000, it reports 2. If none passes, the value stays -1.
                 For i As Integer = 0 To tempSqlFileCnt - 1 Step 1
-                    If fileCntByteCnt(i) > (10000 - dumpResults.Length) Then
-                        tempFileByteCntIndexMax = i
+                    If scriptLengths(i) > (10000 - dumpResults.Length) Then
+                        runnableSqlCount = i
                         Exit For
                     End If
                 Next
@@ -562,7 +562,7 @@ Public Class ODBCSql
         ElseIf isScriptWritten Then
             Me.print("SQL の実行上限数を超えました。実行するSQLクエリーの数を減らしてください。")
             Me.print("実行しようとしたSQLクエリーの数: " + tempSqlFileCnt.ToString())
-            Me.print("実行可能なSQLクエリーの数: " + tempFileByteCntIndexMax.ToString())
+            Me.print("実行可能なSQLクエリーの数: " + runnableSqlCount.ToString())
             Me.m_vmsObj.runisOk() = False
         End If
 
