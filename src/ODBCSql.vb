@@ -142,8 +142,7 @@ Public Class ODBCSql
             m_dbInfoGetter = New CallOdbcInfoExe.CallOdbcInfoExe(m_vmsObj, m_DSNName, m_UserName, m_Password, m_DriverName)
         Else
             m_connectionStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + m_FilePath
-            Dim accessGetter As New AccessInfo.access()
-            m_dbInfoGetter = accessGetter
+            m_dbInfoGetter = New AccessInfo.access()
         End If
         Try
             ' A failed test does not return at once. The table list is still attempted, and isOK =
@@ -183,10 +182,7 @@ Public Class ODBCSql
         End Try
         ' Returns True only when both the connection test and the table listing succeeded without
         ' setting isOK to False.
-        If isOK Then
-            Return isOK
-        End If
-        Return False
+        Return isOK
     End Function
 
     'run
@@ -362,16 +358,13 @@ Public Class ODBCSql
             Try
                 ' Each item of the returned ArrayList is indexable, and element 0 of each item is
                 ' taken as the column name.
-                Dim colList As ArrayList = CType(m_dbInfoGetter.getTableColumn(m_connectionStr, tableName), ArrayList)
-                Dim col As String = ""
+                Dim colList As ArrayList = m_dbInfoGetter.getTableColumn(m_connectionStr, tableName)
                 ' With Count 0 the bound is -1, which gives an empty array, so a table without
                 ' columns yields {{}}.
                 Dim ret(colList.Count - 1) As String
                 If colList.Count > 0 Then
-                    col = CType(colList.Item(0), Object)(0)
                     For i As Integer = 0 To colList.Count - 1 Step 1
-                        col = CType(colList.Item(i), Object)(0)
-                        ret(i) = col
+                        ret(i) = colList.Item(i)(0)
                     Next
                 End If
                 Dim retArr() As Object = New Object() {ret}
@@ -464,7 +457,6 @@ Public Class ODBCSql
             End If
             sqlRunScript.AppendLine(connectionStr)
 
-            Dim tempSqlTextFilePaths(sqlArr.Length) As String
             Dim resCount As Integer = 0
             ReDim sqlTempFiles(sqlArr.Length)
             ' Zeroed so that slots for statements never reached read as length 0 in the limit
@@ -700,7 +692,7 @@ Public Class ODBCSql
                 temp = r.ReadLine()
                 While Not temp.Equals("$$$end")
                     ' AppendLine keeps each SQL line on its own line of the result.
-                    tempSQLstr = tempSQLstr.AppendLine(temp)
+                    tempSQLstr.AppendLine(temp)
                     temp = r.ReadLine()
                 End While
             ElseIf temp.StartsWith("SQL入力方法=") Then
