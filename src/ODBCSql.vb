@@ -112,10 +112,6 @@ Public Class ODBCSql
                     End If
                     line = sr.ReadLine()
                 End While
-                sr.Close()
-                If System.IO.File.Exists(csvPath) Then
-                    System.IO.File.Delete(csvPath)
-                End If
             Else
                 print("ODBCSettingアイコンの結果を入力としてください")
                 Return False
